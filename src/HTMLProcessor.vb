@@ -264,7 +264,7 @@ Public Class HTMLProcessor
 			Dim sURL As String = GetAttributeValue("background", sTag)
 			If LCase(sURL).StartsWith("cid:") Then
 				If sObjectGetPagePath.Length > 0 Then
-					sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CID=" & Mid(sURL, 4)
+					sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CID=" & Mid(sURL, 5)
 				Else
 					sURL = ""
 				End If

@@ -448,7 +448,7 @@ Public Module TransferEncoding
                             aWork = New Byte() {}
                         Else
                             ' Add end of string
-                            sReturn = sReturn & Left$(sProcessedHdr, iPositionEncapsBegin - 1) & sUnencapsulatedString3 & sEncapsulatedString
+                            sReturn = sReturn & sUnencapsulatedString3 & sEncapsulatedString
                         End If
                     End If
                     ' Prepare for next round

@@ -13,4 +13,9 @@ Public Class HTMLProcessorTests
         Assert.Equal("<p>Hi<img src=""getpart.aspx?ID=MSG1&amp;FLD=Inbox&amp;CID=part1@x""></p>", sOut)
     End Sub
 
+    <Fact>
+    Public Sub ReadOnlyModePointsCidBodyBackgroundAtContentPage()
+        Assert.Equal("<body  background=""getpart.aspx?ID=MSG1&FLD=Inbox&CID=bg1"">", Sanitise("<body background=""cid:bg1"">", True))
+    End Sub
+
 End Class
