@@ -350,7 +350,7 @@ Public Module TransferEncoding
                         aWork = New Byte() {}
                         Exit Try
                     Else
-                        sTmp = sReturn & Mid(sProcessedHdr, 1)
+                        sReturn = sReturn & Mid(sProcessedHdr, 1)
                         Exit Try
                     End If
                 End If
