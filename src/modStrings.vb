@@ -585,7 +585,7 @@ ErrHandler:
                 '
                 ' we have "(" and ")"
                 '
-                sReturn = sReturn.Replace(Mid(Address, LeftParenthesisPos, (RightParenthesisPos - LeftParenthesisPos) + 1), "")
+                sReturn = sReturn.Replace(Mid(sReturn, LeftParenthesisPos, (RightParenthesisPos - LeftParenthesisPos) + 1), "")
                 sReturn = sReturn.Trim
             End If
         End If

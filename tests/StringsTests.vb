@@ -34,6 +34,7 @@ Public Class StringsTests
         Assert.Equal("José", GetAddressAliasPart("=?utf-8?Q?Jos=C3=A9?= <j@x.test>"))
         Assert.Equal("bob@x.test", GetAddressAliasPart("<bob@x.test>"))
         Assert.Equal("bob@x.test", GetAddressPart(" bob@x.test (Bob) "))
+        Assert.Equal("bob@x.test", GetAddressPart("Bob <bob@x.test (home)>"))
         Assert.Equal("Bob", GetAddressAliasPart("Bob [MOBILE:123]"))
         Assert.Equal("[MOBILE:123]", GetAddressPart("Bob [MOBILE:123]"))
     End Sub
