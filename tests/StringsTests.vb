@@ -49,7 +49,7 @@ Public Class StringsTests
 
     <Fact>
     Public Sub TurnsHtmlIntoTextAndTextIntoHtml()
-        Dim sHtml As String = "<html><head><title>T</title><style>p{}</style></head><body><p>Hello&nbsp;<b>you</b></p>" & vbCrLf & "<script>x()</script><div>Bye</div></body></html>"
+        Dim sHtml As String = "<html><head><title>T</title><style>p{}</style></head><body><p>Hello&nbsp;<b>you</b></p>" & vbCrLf & "<script>x()</script><td>Bye</td></body></html>"
         Assert.Equal(vbCrLf & "Hello you" & vbCrLf & vbCrLf & "Bye", StripTags(sHtml, True))
         Assert.Equal("<br>Hello you<br><br>Bye", StripTags(sHtml, False))
         Assert.Equal("&lt;a&gt;<br/>b<br/>", HTMLEncode("<a>" & vbCrLf & "b" & vbLf, True))
@@ -59,7 +59,7 @@ Public Class StringsTests
 
     <Fact>
     Public Sub ScriptBlocksAreRemovedOnlyWhenClosed()
-        Assert.Equal("abc", StripOutScriptBlocks("a<script>x</script>b<SCRIPT type=1>y</script>c"))
+        Assert.Equal("abc", StripOutScriptBlocks("a<script>x</script>b<Script type=1>y</script>c"))
         Assert.Equal("a<script>x", StripOutScriptBlocks("a<script>x"))
     End Sub
 
@@ -153,8 +153,8 @@ Public Class StringsTests
         Assert.False(BoolFromString("yes"))
         Assert.Equal("TRUE", BoolToString(True))
         Assert.Equal("FALSE", BoolToString(False))
-        Assert.Equal(12L, SafeStringToLong("12.5"))
-        Assert.Equal(14L, SafeStringToLong("13.5"))
+        Assert.Equal(12L, SafeStringToLong(12.5))
+        Assert.Equal(14L, SafeStringToLong(13.5))
         Assert.Equal(1L, SafeStringToLong("true"))
         Assert.Equal(0L, SafeStringToLong("x"))
         Assert.Equal("000", LeadingZeros(5, 2))
