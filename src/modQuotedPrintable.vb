@@ -565,22 +565,22 @@ Public Module modQuotedPrintable
                     ' the wordwrap character and extra "=".
                     If sLines(lCount).Chars(lPos) = "=" Then
                         sOK.Append(sLines(lCount).Substring(lStart, 76))
-                        sOK.AppendLine("=")
+                        sOK.Append("=" & vbCrLf)
                         lStart = lStart + 76
                     ElseIf sLines(lCount)(lPos - 1) = "=" Then
                         sOK.Append(sLines(lCount).Substring(lStart, 75))
-                        sOK.AppendLine("=")
+                        sOK.Append("=" & vbCrLf)
                         lStart = lStart + 75
                     ElseIf sLines(lCount)(lPos - 2) = "=" Then
                         sOK.Append(sLines(lCount).Substring(lStart, 74))
-                        sOK.AppendLine("=")
+                        sOK.Append("=" & vbCrLf)
                         lStart = lStart + 74
                     Else
                         ' otherwise it's plain text...
                         sOK.Append(sLines(lCount).Substring(lStart, 77))
                         ' Each chunk ends with "=" and a newline, a soft break that the decoders
                         ' remove again.
-                        sOK.AppendLine("=")
+                        sOK.Append("=" & vbCrLf)
                         lStart = lStart + 77
                     End If
                     lPos = lStart + (lWrap - 1)
@@ -588,14 +588,14 @@ Public Module modQuotedPrintable
                     ' simply break the line (prevents mid-string positioning)
                     ' and skip past the following while loop.
                     If lPos >= lLineLen Then
-                        sOK.AppendLine(sLines(lCount).Substring(lStart, lLineLen - lStart))
+                        sOK.Append(sLines(lCount).Substring(lStart, lLineLen - lStart) & vbCrLf)
                         lStart = lLineLen + 1
                     End If
                 Loop
             Else
-                ' Every piece, including the last, gets AppendLine, so the result always ends with
-                ' a newline.
-                sOK.AppendLine(sLines(lCount))
+                ' Every piece, including the last, ends with vbCrLf, so the result always ends with
+                ' a CRLF.
+                sOK.Append(sLines(lCount) & vbCrLf)
             End If
         Next
         Return sOK.ToString()

@@ -33,15 +33,15 @@ Public Class QuotedPrintableTests
 
     <Fact>
     Public Sub SplitBodyWrapsLongLinesWithSoftBreaks()
-        Dim nl As String = Environment.NewLine
-        Assert.Equal(New String("a"c, 77) & "=" & nl & New String("a"c, 23) & nl & "short" & nl, QuotedPrintableSplitBody(New String("a"c, 100) & vbCrLf & "short"))
+        Assert.Equal(New String("a"c, 77) & "=" & vbCrLf & New String("a"c, 23) & vbCrLf & "short" & vbCrLf, QuotedPrintableSplitBody(New String("a"c, 100) & vbCrLf & "short"))
     End Sub
 
     <Fact>
-    Public Sub SplitBodyNeverCutsAnEscape()
-        Dim nl As String = Environment.NewLine
-        Dim sLine As String = New String("a"c, 75) & "=C3" & New String("b"c, 20)
-        Assert.Equal(New String("a"c, 75) & "=" & nl & "=C3" & New String("b"c, 20) & nl, QuotedPrintableSplitBody(sLine))
+    Public Sub SplitBodyNeverCutsAnEscapeAndDecodesBack()
+        Dim sBody As String = New String("y"c, 74) & "=C3=A9" & New String("z"c, 30) & vbCrLf & "short"
+        Dim sWrapped As String = QuotedPrintableSplitBody(sBody)
+        Assert.Equal(New String("y"c, 74) & "=" & vbCrLf & "=C3=A9" & New String("z"c, 30) & vbCrLf & "short" & vbCrLf, sWrapped)
+        Assert.Equal(New String("y"c, 74) & "é" & New String("z"c, 30) & vbCrLf & "short" & vbCrLf, Encoding.UTF8.GetString(QuotedPrintableDecode(sWrapped)))
     End Sub
 
 End Class
