@@ -132,10 +132,10 @@ Public Module TransferEncoding
         Dim strOut As String
         ' Reverses the replacements made by EncodeXMLString. Nothing throws.
         strOut = InString.Replace("&#58;", ":")
-        strOut = strOut.Replace("&amp;", "&")
         strOut = strOut.Replace("&#64;", "@")
         strOut = strOut.Replace("&lt;", "<")
         strOut = strOut.Replace("&gt;", ">")
+        strOut = strOut.Replace("&amp;", "&")
         UnEncodeXMLString = strOut
     End Function
 
@@ -277,7 +277,7 @@ Public Module TransferEncoding
             ' Fallback: decode the text before the blank line as Base64, then append the raw ASCII
             ' bytes from one character past the blank line's start. If this decode also fails, its
             ' exception propagates.
-            If PosStart >= 0 Then
+            If PosStart > 0 Then
                 Dim Src() As Byte
                 Src = System.Text.Encoding.ASCII.GetBytes(sContent.Substring(PosStart + 1))
                 ImageBytes = System.Convert.FromBase64String(sContent.Substring(0, PosStart))
@@ -480,6 +480,7 @@ Public Module TransferEncoding
             Loop
         Catch ex As Exception
             sReturn = sHeader
+            aWork = New Byte() {}
         End Try
         Try
             If aWork.GetLength(0) > 0 Then

@@ -97,6 +97,7 @@ Public Class TransferEncodingTests
         Dim sXml As String = EncodeXMLString("a&b<c>:@")
         Assert.Equal("a&amp;b&lt;c&gt;&#58;&#64;", sXml)
         Assert.Equal("a&b<c>:@", UnEncodeXMLString(sXml))
+        Assert.Equal("&lt;", UnEncodeXMLString(EncodeXMLString("&lt;")))
         Assert.Equal("", EncodeXMLString(Nothing))
         Assert.Equal("'it\'s \""q\"" \x3C\x26>\\\n\u00E9'", EncodeJsString("it's ""q"" <&>\" & vbLf & "é", "'"))
         Assert.Equal("""""", EncodeJsString(Nothing))
