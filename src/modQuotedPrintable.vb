@@ -436,6 +436,7 @@ Public Module modQuotedPrintable
                                 ' Reached when the two characters after "=" are not hex. The
                                 ' escape is rewritten in place inside sSource before the next
                                 ' search.
+                                sTmp = ""
                                 sTmp = Chr(CInt("&H" & sCharCode))
                                 sSource = Left(sSource, (lPos - 1)) & sTmp & Right(sSource, Len(sSource) - lPos - 2)
                             Catch ex As Exception
@@ -508,7 +509,7 @@ Public Module modQuotedPrintable
         'parameters
         ' ByRef sBody
         ' as string containing ther QP encoded string by reference
-        'Optional lWrap (default 77) Integer:
+        'Optional lWrap (default 76) Integer:
         ' indicates where word wrap is to occur in the string. must be
         ' a number between 70 and 76 (inclusive)
         '
@@ -531,7 +532,7 @@ Public Module modQuotedPrintable
 
         ' set line default length
         If lWrap = Nothing Then
-            lWrap = 77
+            lWrap = 76
         End If
 
         ' Get a string containing a complete body
@@ -564,24 +565,24 @@ Public Module modQuotedPrintable
                     ' is a word wrap char and merges the next line with this one removing 
                     ' the wordwrap character and extra "=".
                     If sLines(lCount).Chars(lPos) = "=" Then
-                        sOK.Append(sLines(lCount).Substring(lStart, 76))
+                        sOK.Append(sLines(lCount).Substring(lStart, lWrap - 1))
                         sOK.Append("=" & vbCrLf)
-                        lStart = lStart + 76
+                        lStart = lStart + lWrap - 1
                     ElseIf sLines(lCount)(lPos - 1) = "=" Then
-                        sOK.Append(sLines(lCount).Substring(lStart, 75))
+                        sOK.Append(sLines(lCount).Substring(lStart, lWrap - 2))
                         sOK.Append("=" & vbCrLf)
-                        lStart = lStart + 75
+                        lStart = lStart + lWrap - 2
                     ElseIf sLines(lCount)(lPos - 2) = "=" Then
-                        sOK.Append(sLines(lCount).Substring(lStart, 74))
+                        sOK.Append(sLines(lCount).Substring(lStart, lWrap - 3))
                         sOK.Append("=" & vbCrLf)
-                        lStart = lStart + 74
+                        lStart = lStart + lWrap - 3
                     Else
                         ' otherwise it's plain text...
-                        sOK.Append(sLines(lCount).Substring(lStart, 77))
+                        sOK.Append(sLines(lCount).Substring(lStart, lWrap - 1))
                         ' Each chunk ends with "=" and a newline, a soft break that the decoders
                         ' remove again.
                         sOK.Append("=" & vbCrLf)
-                        lStart = lStart + 77
+                        lStart = lStart + lWrap - 1
                     End If
                     lPos = lStart + (lWrap - 1)
                     ' If we're within lWrap - 1 chars of the end of the line

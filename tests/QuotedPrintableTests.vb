@@ -33,7 +33,8 @@ Public Class QuotedPrintableTests
 
     <Fact>
     Public Sub SplitBodyWrapsLongLinesWithSoftBreaks()
-        Assert.Equal(New String("a"c, 77) & "=" & vbCrLf & New String("a"c, 23) & vbCrLf & "short" & vbCrLf, QuotedPrintableSplitBody(New String("a"c, 100) & vbCrLf & "short"))
+        Assert.Equal(New String("a"c, 75) & "=" & vbCrLf & New String("a"c, 25) & vbCrLf & "short" & vbCrLf, QuotedPrintableSplitBody(New String("a"c, 100) & vbCrLf & "short"))
+        Assert.Equal(New String("b"c, 69) & "=" & vbCrLf & "bbb" & vbCrLf, QuotedPrintableSplitBody(New String("b"c, 72), 70))
     End Sub
 
     <Fact>
