@@ -179,7 +179,7 @@ ErrHandler:
         While lPos1 > 0
             iCounter = iCounter + 1
             ' Advancing by one counts overlapping matches, so "aa" in "aaa" counts 2.
-            lPos1 = InStr(lPos1 + 1, sList, sItem, CompareMethod.Binary)
+            lPos1 = InStr(lPos1 + 1, sList, sItem, CompareMethod.Text)
         End While
 
         CountItems = iCounter
@@ -346,7 +346,7 @@ ErrHandler:
                     ' A CRLF followed by a tab folds the header onto a continuation line.
                     FormatedHeader = FormatedHeader & "," & vbCrLf & vbTab & SingleItem
                 End If
-                SingleItem = MailAddresses(I)
+                SingleItem = Trim(MailAddresses(I))
             ElseIf Len(SingleItem) = 0 Then
                 SingleItem = Trim(MailAddresses(I))
             Else
@@ -979,7 +979,7 @@ ErrorHandler:
                 '
                 ' match - goto end of block
                 '
-                nEndTagStart = InStr(nStartTagStart + 7, Buffer, "</script>", 0)
+                nEndTagStart = InStr(nStartTagStart + 7, Buffer, "</script>", 1)
                 ' An unterminated block ends the scan, so that block and any later blocks are
                 ' kept.
                 If nEndTagStart = 0 Then
@@ -1046,7 +1046,7 @@ ErrorHandler:
         InBufferPtr = InStr(InBufferPtr, TempBuffer, "<style", 1)
         If InBufferPtr > 0 Then
             ' Only the first style block is removed. 8 is Len("</style>").
-            TagEndPos = InStr(InBufferPtr + 7, TempBuffer, "</style>", 0)
+            TagEndPos = InStr(InBufferPtr + 7, TempBuffer, "</style>", 1)
             If TagEndPos > InBufferPtr Then
                 TempBuffer = Replace(TempBuffer, Mid(TempBuffer, InBufferPtr, TagEndPos - InBufferPtr + 8), "", , , CompareMethod.Text)
             End If
@@ -1150,7 +1150,7 @@ ErrorHandler:
                 Data = Right(Data, Len(Data) - 1)
             End If
             NextLine = ""
-            NextLine = Left(Data, InStr(Data, vbCr) - 1)
+            NextLine = Left(Data, Math.Max(InStr(Data, vbCr) - 1, 0))
             Data = Right(Data, Len(Data) - InStr(Data, vbCr))
             If Left(Data, 1) = vbLf Then
                 Data = Right(Data, Len(Data) - 1)

@@ -52,6 +52,7 @@ Public Class StringsTests
         Dim sHtml As String = "<html><head><title>T</title><style>p{}</style></head><body><p>Hello&nbsp;<b>you</b></p>" & vbCrLf & "<script>x()</script><td>Bye</td></body></html>"
         Assert.Equal(vbCrLf & "Hello you" & vbCrLf & vbCrLf & "Bye", StripTags(sHtml, True))
         Assert.Equal("<br>Hello you<br><br>Bye", StripTags(sHtml, False))
+        Assert.Equal("Hi", StripTags("<STYLE>p{}</STYLE>Hi", True))
         Assert.Equal("&lt;a&gt;<br/>b<br/>", HTMLEncode("<a>" & vbCrLf & "b" & vbLf, True))
         Assert.Equal("&lt;a&gt;" & vbCrLf, HTMLEncode("<a>" & vbCrLf))
         Assert.Equal("&lt;a&gt;<br />b" & vbLf, HTMLFormatText("<a>" & vbCrLf & "b" & vbLf))
@@ -61,6 +62,7 @@ Public Class StringsTests
     Public Sub ScriptBlocksAreRemovedOnlyWhenClosed()
         Assert.Equal("abc", StripOutScriptBlocks("a<script>x</script>b<Script type=1>y</script>c"))
         Assert.Equal("a<script>x", StripOutScriptBlocks("a<script>x"))
+        Assert.Equal("ab", StripOutScriptBlocks("a<script>x</SCRIPT>b"))
     End Sub
 
     <Fact>
@@ -88,6 +90,10 @@ Public Class StringsTests
         FastSplitter(sData, sLine)
         Assert.Equal("l2", sLine)
         Assert.Equal("l3", sData)
+        sData = vbCr & "l4"
+        FastSplitter(sData, sLine)
+        Assert.Equal("", sLine)
+        Assert.Equal("l4", sData)
     End Sub
 
     <Fact>
