@@ -246,7 +246,7 @@ Public Class HTMLProcessor
 			sBase = ""
 			sTag = ""
 		End If
-		Return sTag
+		Return ""
 	End Function
        Private Shared Function GetMETACharset(ByRef sTag As String) As String
            Dim sHttp_Equiv = GetAttributeValue("http-equiv", sTag)
@@ -268,9 +268,9 @@ Public Class HTMLProcessor
 				Else
 					sURL = ""
 				End If
-			ElseIf Not LCase(sURL).StartsWith("http://") Then
+			ElseIf Not LCase(sURL).StartsWith("http://") And Not LCase(sURL).StartsWith("https://") Then
 				If Not String.IsNullOrEmpty(sBase) And sObjectGetPagePath.Length > 0 Then
-					sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & sBase & sURL
+					sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & HttpUtility.UrlEncode(sBase & sURL)
 				Else
 					sURL = ""
 				End If
@@ -323,21 +323,21 @@ Public Class HTMLProcessor
 				Dim sTo As String = GetMailToAddresses(sHref)
 				Dim sMessageBody As String
 				Dim sBCC As String, sCC As String, sSubject As String
-				sTo = HttpUtility.UrlEncode(sTo)
+				sTo = Replace(HttpUtility.UrlEncode(sTo), "'", "%27")
 				sAlternateMailToRef = Replace(sAlternateMailToRef, "EmailAddress", sTo)
 				'Subject processing
 				sSubject = GetMailToFieldData(sHref, "subject=")
 				'YCYW-62610 Security fix
 				sSubject = Replace(Replace(sSubject, "'", "\'"), Chr(34), "\" & Chr(34))
 				If Len(sSubject) > 0 Then
-					sSubject = HttpUtility.UrlEncode(sSubject)
+					sSubject = Replace(HttpUtility.UrlEncode(sSubject), "'", "%27")
 				End If
 				sAlternateMailToRef = Replace(sAlternateMailToRef, "SubjectText", sSubject)
 				'BCC processing
 				sBCC = GetMailToFieldData(sHref, "bcc=")
 				sBCC = GetMailToAddresses(sBCC)
 				If Len(sBCC) > 0 Then
-					sBCC = HttpUtility.UrlEncode(sBCC)
+					sBCC = Replace(HttpUtility.UrlEncode(sBCC), "'", "%27")
 				End If
 
 				sAlternateMailToRef = Replace(sAlternateMailToRef, "BCCText", sBCC)
@@ -345,7 +345,7 @@ Public Class HTMLProcessor
                    sCC = GetMailToFieldData(sHref, "cc=")
 				sCC = GetMailToAddresses(sCC)
 				If Len(sCC) > 0 Then
-					sCC = HttpUtility.UrlEncode(sCC)
+					sCC = Replace(HttpUtility.UrlEncode(sCC), "'", "%27")
 				End If
 
 				sAlternateMailToRef = Replace(sAlternateMailToRef, "CCText", sCC)
@@ -355,7 +355,7 @@ Public Class HTMLProcessor
 				sMessageBody = Replace(Replace(sMessageBody, "'", "\'"), Chr(34), "\" & Chr(34))
 				If Len(sMessageBody) > 0 Then
 					sMessageBody = Replace(sMessageBody, "%0A", vbCrLf)
-					sMessageBody = HttpUtility.UrlEncode(sMessageBody)
+					sMessageBody = Replace(HttpUtility.UrlEncode(sMessageBody), "'", "%27")
 				End If
 				sAlternateMailToRef = Replace(sAlternateMailToRef, "BodyText", sMessageBody)
 				sHref = "javascript:" & sAlternateMailToRef
@@ -541,6 +541,7 @@ Public Class HTMLProcessor
 		iStart = InStr(1, sIn, "margin:", CompareMethod.Text)
 		If iStart > 1 Then
 			iEnd = InStr(iStart, sIn, ";", CompareMethod.Binary)
+			If iEnd = 0 Then iEnd = Len(sIn) - 1
 			If iEnd > 0 Then
 				sTemp = Left(sIn, iStart - 1) & Right(sIn, Len(sIn) - iEnd)
 			End If
@@ -587,13 +588,13 @@ Public Class HTMLProcessor
 		Dim sSearchItem As String
 		Dim sTempString As String
 
-		iField = InStr(LCase(sReference), sField, CompareMethod.Binary)
+		iField = InStr(LCase(Replace(sReference, "?", "&")), "&" & sField, CompareMethod.Binary)
 		If iField > 0 Then
-			sTempString = Mid(sReference, iField + Len(sField))
+			sTempString = Mid(sReference, iField + 1 + Len(sField))
 			For Each sSearchItem In sSearch
 				If sSearchItem <> sField Then
-					If InStr(LCase(sTempString), sSearchItem, CompareMethod.Binary) > 0 Then
-						sTempString = Mid(sTempString, 1, InStr(LCase(sTempString), sSearchItem, CompareMethod.Binary) - 1)
+					If InStr(LCase(sTempString), "&" & sSearchItem, CompareMethod.Binary) > 0 Then
+						sTempString = Mid(sTempString, 1, InStr(LCase(sTempString), "&" & sSearchItem, CompareMethod.Binary) - 1)
 					End If
 				End If
 			Next
@@ -624,6 +625,7 @@ Public Class HTMLProcessor
                            bIsRemoteImage = True
                        ElseIf Len(sBase) > 0 Then
                            sURL = sBase & sURL
+                           bIsRemoteImage = True
                        Else
                            If sObjectGetPagePath.Length > 0 Then
                                sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & sBase & sURL
@@ -638,7 +640,7 @@ Public Class HTMLProcessor
                            bIsRemoteImage = True
                        Else
                            If sObjectGetPagePath.Length > 0 Then
-                               sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & sBase & sURL
+                               sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & HttpUtility.UrlEncode(sBase & sURL)
                            Else
                                sURL = ""
                            End If

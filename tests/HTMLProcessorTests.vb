@@ -25,13 +25,14 @@ Public Class HTMLProcessorTests
         Dim sImg As String = "<img src=""http://x.test/a.png"" width=""5"">"
         Assert.Equal(sImg, Sanitise(sImg, False, True))
         Assert.Equal(sImg, Sanitise(sImg, True, False))
+        Assert.StartsWith("<table border=1 ><tr><td class=""me-remote-image""", Sanitise("<base href=""http://x.test/""><img src=""a.png"">", True, True))
         Assert.Equal("<table border=1  width=""5""><tr><td class=""me-remote-image"" onclick=""parent.FetchBody(parent, event,{'MessageID':'MSG1', 'Folder':'Inbox', 'Target':'T1'});"">Remote image not loaded for your privacy</td></tr></table>", Sanitise(sImg, True, True))
     End Sub
 
     <Fact>
     Public Sub ReadOnlyModeRewritesLinks()
         Dim sMailTo As String = "<a href=""mailto:a@x.com,b@x.com?subject=Hi there&cc=c@x.com&bcc=d@x.com&body=Line 1%0ALine 2"">Mail</a>"
-        Assert.Equal("<a href=""javascript:Compose('a%40x.com%3bb%40x.com','Hi+there%26','c%40x.com%26','d%40x.com%26','Line+1%0d%0aLine+2')"">Mail</a>", Sanitise(sMailTo, True))
+        Assert.Equal("<a href=""javascript:Compose('a%40x.com%3bb%40x.com','Hi+there','c%40x.com','d%40x.com','Line+1%0d%0aLine+2')"">Mail</a>", Sanitise(sMailTo, True))
         Assert.Equal("<a href=""www.x.test"" target='_blank'>x</a>", Sanitise("<a href=""www.x.test"">x</a>", False))
         Assert.Equal("<a href=""http://www.x.test"" target='_blank'>x</a>", Sanitise("<a href=""www.x.test"">x</a>", True))
         Assert.Equal("<a href=""#top"">x</a>", Sanitise("<a href=""#top"">x</a>", True))
@@ -55,6 +56,7 @@ Public Class HTMLProcessorTests
     <Fact>
     Public Sub CommentsCdataAndUnknownTagsAreFiltered()
         Assert.Equal("<!-- note -->", Sanitise("<!-- note -->", True))
+        Assert.Equal("<p>a</p>", Sanitise("<base href=""http://x.test/""><p>a</p>", True))
         Assert.Equal("<!-- possible malicious script removed -->", Sanitise("<!-- <script>x()</script> -->", True))
         Assert.Equal("a</x-foo><!-- CDATA Removed -->b", Sanitise("<x-foo>a</x-foo><![CDATA[<a href=""javascript:x"">]]>b", True))
     End Sub
