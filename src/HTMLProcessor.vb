@@ -628,7 +628,7 @@ Public Class HTMLProcessor
                            bIsRemoteImage = True
                        Else
                            If sObjectGetPagePath.Length > 0 Then
-                               sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & sBase & sURL
+                               sURL = sObjectGetPagePath & "ID=" & sMessageID & "&FLD=" & Replace(HttpUtility.UrlEncode(sFLD), "'", "%27") & "&CLOC=" & HttpUtility.UrlEncode(sBase & sURL)
                            Else
                                sURL = ""
                            End If
