@@ -1,7 +1,6 @@
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Web
-Imports PriraTo.Core.Helper
 Public Class HTMLProcessor
 	Public Shared Function RemoveScriptAndStyleTags(ByRef sBuffer As String, ByRef sPathToGetContentPage As String, ByRef sMessageID As String, ByRef sFLD As String, ByRef sCharset As String, sAlternateMailToRef As String, ByVal bReadOnlyMode As Boolean, bNoRemoteImages As Boolean, Optional bRemoveScript As Boolean = True, Optional bRemoveStyle As Boolean = True, Optional bRemoveComments As Boolean = True, Optional sTargetInstance As String = "") As String
 		Return RemoveScriptAndStyleTags_Legacy(sBuffer, sPathToGetContentPage, sMessageID, sFLD, sCharset, sAlternateMailToRef, bReadOnlyMode, bNoRemoteImages, sTargetInstance)
@@ -583,7 +582,6 @@ Public Class HTMLProcessor
 	Private Shared Function GetMailToFieldData(ByVal sReference As String, ByVal sField As String) As String
 		Dim iField As Integer
 		Dim sSearch() As String = {"subject=", "cc=", "bcc=", "body="}
-		Dim iSearch As Integer
 		Dim sFieldData As String = ""
 		Dim sSearchItem As String
 		Dim sTempString As String

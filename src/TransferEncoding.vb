@@ -324,7 +324,6 @@ Public Module TransferEncoding
         Dim bHasEncodedPortions As Boolean = False
         Dim sReturn As String = ""
         Dim iLoopCount As Integer
-        Dim sTmp As String
         Dim sProcessedHdr As String
         Dim aWork() As Byte
         If sHeader Is Nothing Then Return ""

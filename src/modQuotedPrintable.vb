@@ -80,7 +80,7 @@ Public Module modQuotedPrintable
         ' Purpose: Decodes a quoted-printable string. Replaces =xx with character represented
         ' by hex xx. Also removes "soft line breaks", and handles " =20" at end of line properly
 
-        Dim lPos As Integer, lPos2 As Integer, lStart As Integer, sDecoded As String
+        Dim lPos As Integer, sDecoded As String
         Dim iNum As Integer
         Dim sCharCode As String
         Dim lLen As Integer
@@ -123,7 +123,6 @@ Public Module modQuotedPrintable
                     ' quote, ampersand, apostrophe, less-than and greater-than characters come out
                     ' as numeric entities such as "&#60;".
                     If bIsHTML Then
-                        Dim j = iNum
                         ' ChrW maps each byte to the code point of the same value, so a multi-byte
                         ' sequence like "=C3=A9" yields two characters, not one.
                         oStr.Append(ChrW(iNum))
@@ -160,13 +159,11 @@ Public Module modQuotedPrintable
         ' Purpose: Decodes a quoted-printable string. Replaces =xx with character represented
         ' by hex xx. Also removes "soft line breaks", and handles " =20" at end of line properly
 
-        Dim lPos As Long, lPos2 As Long, sDecoded As String, inc As Long
+        Dim lPos As Long, lPos2 As Long, inc As Long
         Dim lSourceLen As Integer
         Dim sCharCode As String
         Dim b As Byte
         Dim bUnencoded() As Byte, bDecoded() As Byte
-        Dim LookingAt As String = "", bIsHTML As Boolean = False, sTmp As String = ""
-
         Dim bEncodeHTMLChars As Boolean = False
 
         bEncodeHTMLChars = False
@@ -325,12 +322,12 @@ Public Module modQuotedPrintable
         ' Purpose: Decodes a quoted-printable string. Replaces =xx with character represented
         ' by hex xx. Also removes "soft line breaks", and handles " =20" at end of line properly
 
-        Dim lPos As Long, lPos2 As Long, sHex As String, sDecoded As String, inc As Long
-        Dim lUnencodedPos As Long, lSourceLen As Integer
+        Dim lPos As Long, lPos2 As Long, inc As Long
+        Dim lSourceLen As Integer
         Dim sCharCode As String
         Dim b As Byte
         Dim bUnencoded() As Byte, bDecoded() As Byte
-        Dim LookingAt As String = "", bIsHTML2 As Boolean = False, sTmp As String = ""
+        Dim sTmp As String = ""
 
         Dim bEncodeHTMLChars As Boolean = False
 
@@ -373,7 +370,6 @@ Public Module modQuotedPrintable
                                 ' Here bIsHTML True keeps every byte as is, while False writes
                                 ' "&#34;", "&#38;" or "&#60;" for those three codes.
                                 If bIsHTML Then
-                                    Dim j = CLng("&H" & sCharCode)
                                     b = CByte("&H" & sCharCode)
                                 Else
                                     Dim iNum As Long
@@ -527,7 +523,7 @@ Public Module modQuotedPrintable
         ' to existing bodies. This function will fix bodies that
         ' have been previously encoded.
 
-        Dim sLines() As String, lPos As Integer, lLine As Integer, lLineLen As Integer, lLastSpace As Integer
+        Dim sLines() As String, lPos As Integer, lLineLen As Integer
         Dim sOK As New StringBuilder("")
 
         ' set line default length

@@ -1018,7 +1018,6 @@ ErrorHandler:
         Dim InBufferPtr As Integer
         Dim OutBuffer As String = ""
         Dim TagEndPos As Integer
-        Dim TagStartPos As Integer
         Dim TempBuffer As String
         '
         InBufferLen = 0
