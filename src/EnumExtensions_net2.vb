@@ -33,8 +33,8 @@ Public Module EnumExtensions_net2
 
                If attrs IsNot Nothing AndAlso attrs.Length > 0 Then
                    'Pull out the description value
-                   Dim DescriptionA As DescriptionAttribute = DirectCast(attrs(0), DescriptionAttribute)
-                   Description = DescriptionA.Description
+                   Dim FoundAttribute As DescriptionAttribute = DirectCast(attrs(0), DescriptionAttribute)
+                   Description = FoundAttribute.Description
                End If
            End If
 

@@ -302,23 +302,23 @@ Public Class HTMLProcessor
 
 	End Function
 	Private Shared Function FilterTagA(ByRef sTag As String, sAlternateMailToRef As String, ByVal bReadOnlyMode As Boolean) As String
-		Dim sA_Name As String
+		Dim sAnchorTag As String
 		Dim sInnerText As String = ""
-		Dim sTempTag As String
+		Dim sOriginalHref As String
 		Dim iPos As Integer = sTag.IndexOf(">")
 		Dim bLeaveHrefAsBlank As Boolean
 
 		If iPos < sTag.Length Then sInnerText = sTag.Substring(iPos + 1)
 
-		sTempTag = GetAttributeValue("href", sTag)
-		If sTempTag Is Nothing Then sTempTag = "" 'bug fix: YCONO-1874
+		sOriginalHref = GetAttributeValue("href", sTag)
+		If sOriginalHref Is Nothing Then sOriginalHref = "" 'bug fix: YCONO-1874
 
-		bLeaveHrefAsBlank = sTempTag.StartsWith("#")
+		bLeaveHrefAsBlank = sOriginalHref.StartsWith("#")
 		Dim sFilterA As String = "<a" & GetAttribute("class", sTag)
-		Dim sHref As String = sTempTag
+		Dim sHref As String = sOriginalHref
 		If bReadOnlyMode Then
-			If LCase(sTempTag).StartsWith("mailto:") Then
-				sHref = Mid(sTempTag, 8)
+			If LCase(sOriginalHref).StartsWith("mailto:") Then
+				sHref = Mid(sOriginalHref, 8)
 				Dim sTo As String = GetMailToAddresses(sHref)
 				Dim sMessageBody As String
 				Dim sBCC As String, sCC As String, sSubject As String
@@ -361,11 +361,11 @@ Public Class HTMLProcessor
 				bLeaveHrefAsBlank = True
 
 			ElseIf Not bLeaveHrefAsBlank Then 'case TC-79827
-				Dim colonIdx As Integer = sTempTag.IndexOf(":")
-				Dim slashIdx As Integer = sTempTag.IndexOf("/")
+				Dim colonIdx As Integer = sOriginalHref.IndexOf(":")
+				Dim slashIdx As Integer = sOriginalHref.IndexOf("/")
 				If colonIdx > -1 AndAlso slashIdx > colonIdx Then
 
-				ElseIf sTempTag.Contains(":") Then
+				ElseIf sOriginalHref.Contains(":") Then
 					' DO NOTHING
 				Else
 					sHref = "http://" & sHref
@@ -382,11 +382,11 @@ Public Class HTMLProcessor
 				 & GetAttribute("id", sTag)
 
 		If bLeaveHrefAsBlank Then
-			sA_Name = sFilterA & ">" & sInnerText
+			sAnchorTag = sFilterA & ">" & sInnerText
 		Else 'added target _blank
-			sA_Name = sFilterA & " target='_blank'>" & sInnerText
+			sAnchorTag = sFilterA & " target='_blank'>" & sInnerText
 		End If
-		Return sA_Name
+		Return sAnchorTag
 
 	End Function
 	Private Shared Function SeekClosingTag(ByVal sBuffer As String, ByVal sClosingTag As String, ByVal SeekStart As Integer, ByVal TrailerAdvance As Integer) As Integer
@@ -553,7 +553,7 @@ Public Class HTMLProcessor
 	Private Shared Function GetMailToAddresses(ByVal sReference As String) As String
 		Dim sAddressList As String
 		Dim iQuestion As Integer, iAddress As Integer
-		Dim iAddresses() As String
+		Dim sAddresses() As String
 
 		sAddressList = ""
 
@@ -564,10 +564,10 @@ Public Class HTMLProcessor
 			End If
 
 			If InStr(sReference, ",", CompareMethod.Binary) > 0 Then
-				iAddresses = Split(sReference, ",", , CompareMethod.Binary)
-				For iAddress = 0 To iAddresses.Length - 1
-					If Len(iAddresses(iAddress)) > 0 Then
-						sAddressList &= iAddresses(iAddress) & ";"
+				sAddresses = Split(sReference, ",", , CompareMethod.Binary)
+				For iAddress = 0 To sAddresses.Length - 1
+					If Len(sAddresses(iAddress)) > 0 Then
+						sAddressList &= sAddresses(iAddress) & ";"
 					End If
 				Next
 				sAddressList = Left(sAddressList, Len(sAddressList) - 1)

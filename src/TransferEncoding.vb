@@ -253,7 +253,7 @@ Public Module TransferEncoding
     Public Function ConvertFromBase64String(ByRef sContent As String) As Byte()
         Dim ImageBytes() As Byte
         Dim PosStart As Integer = 0
-        Dim sContent2 As String = ""
+        Dim sBase64 As String = ""
         Try
 
             ' The search for a blank line starts at index 80. For content of 80 characters or
@@ -262,28 +262,28 @@ Public Module TransferEncoding
                 PosStart = sContent.IndexOf(vbCrLf & vbCrLf, 80)
             End If
             ' Line breaks, tabs and spaces are stripped so wrapped Base64 decodes as one run.
-            sContent2 = sContent.Replace(vbCr, "")
-            sContent2 = sContent2.Replace(vbLf, "")
-            sContent2 = sContent2.Replace(vbTab, "")
-            sContent2 = sContent2.Replace(" ", "")
+            sBase64 = sContent.Replace(vbCr, "")
+            sBase64 = sBase64.Replace(vbLf, "")
+            sBase64 = sBase64.Replace(vbTab, "")
+            sBase64 = sBase64.Replace(" ", "")
             ' Pads to a multiple of four. For example, 10 characters gives ModNum 2, so "==" is
             ' added.
-            Dim ModNum As Integer = sContent2.Length Mod 4
+            Dim ModNum As Integer = sBase64.Length Mod 4
             If ModNum > 0 Then
-                sContent2 = sContent2 & New String("="c, 4 - ModNum)
+                sBase64 = sBase64 & New String("="c, 4 - ModNum)
             End If
-            ImageBytes = System.Convert.FromBase64String(sContent2)
+            ImageBytes = System.Convert.FromBase64String(sBase64)
         Catch ex As Exception
             ' Fallback: decode the text before the blank line as Base64, then append the raw ASCII
             ' bytes from one character past the blank line's start. If this decode also fails, its
             ' exception propagates.
             If PosStart > 0 Then
-                Dim Src() As Byte
-                Src = System.Text.Encoding.ASCII.GetBytes(sContent.Substring(PosStart + 1))
+                Dim TailBytes() As Byte
+                TailBytes = System.Text.Encoding.ASCII.GetBytes(sContent.Substring(PosStart + 1))
                 ImageBytes = System.Convert.FromBase64String(sContent.Substring(0, PosStart))
-                Dim idxAttchTmpl As Long = ImageBytes.Length
-                Array.Resize(ImageBytes, ImageBytes.Length + Src.Length)
-                Array.Copy(Src, 0, ImageBytes, idxAttchTmpl, Src.Length)
+                Dim lDecodedLength As Long = ImageBytes.Length
+                Array.Resize(ImageBytes, ImageBytes.Length + TailBytes.Length)
+                Array.Copy(TailBytes, 0, ImageBytes, lDecodedLength, TailBytes.Length)
             Else
                 Throw ex
             End If
@@ -531,14 +531,14 @@ Public Module TransferEncoding
     ''' True only when every character is allowed. An empty string gives True, and Nothing throws.
     ''' </summary>
     Public Function StringContainsLegalXMLCharacters(ByVal Data As String) As Boolean
-        Dim bContainsIllegalChars As Boolean = True
+        Dim bAllLegal As Boolean = True
         For i As Int64 = 0 To Data.Length - 1
             If Not IllegalXMLCharacter(Data.Chars(i)) Then
-                bContainsIllegalChars = False
+                bAllLegal = False
                 Exit For
             End If
         Next
-        Return bContainsIllegalChars
+        Return bAllLegal
     End Function
     ''' <summary>
     ''' Writes an xml compliant element where it is safe, and if not safe response is encoded in base 64
@@ -679,8 +679,8 @@ Public Module TransferEncoding
         If Not String.IsNullOrEmpty(Data) Then
             Dim len As Integer = Data.Length
             For i As Integer = 1 To len
-                Dim char1 As Integer = AscW(Data.Chars(i - 1))
-                If char1 > 127 Then
+                Dim charCode As Integer = AscW(Data.Chars(i - 1))
+                If charCode > 127 Then
                     Return True
                 End If
             Next

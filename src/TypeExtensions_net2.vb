@@ -49,7 +49,7 @@ Public Module TypeExtensions_net2
     ''' </example>
     Public Function FindImplementingTypes(ByVal Base As Type, ByVal SourceDirectories As List(Of DirectoryInfo)) As System.Collections.Generic.List(Of Type)
 
-        Dim lh As New Dictionary(Of System.Type, Object)
+        Dim foundTypes As New Dictionary(Of System.Type, Object)
 
         Dim directory As DirectoryInfo
         Dim fi As FileInfo
@@ -76,7 +76,7 @@ Public Module TypeExtensions_net2
                     For Each t In LoadedTypes
                         ' IsAssignableFrom matches base classes and interfaces alike. Abstract
                         ' classes and interfaces themselves are left out.
-                        If Base.IsAssignableFrom(t) And t.IsClass And Not t.IsAbstract Then lh.Add(t, Nothing)
+                        If Base.IsAssignableFrom(t) And t.IsClass And Not t.IsAbstract Then foundTypes.Add(t, Nothing)
                     Next
                 Catch ex As System.Reflection.ReflectionTypeLoadException
                     ' Occurs in "aspmg" when: dll in... is not deeper than bin ""
@@ -92,16 +92,16 @@ Public Module TypeExtensions_net2
         ' In .Net 2.0 gibt es in der Collection kein RemoveDuplicate Funktion
         ' Es muss also eine ist per Code geben!
         '--------------------------------------------------------------------------------------------------------
-        Dim l As New List(Of Type)
+        Dim uniqueTypes As New List(Of Type)
         ' Dictionary keys differ by Type identity, so the same class loaded from copies of a DLL
         ' in two folders appears twice. Matching on FullName keeps only the first one found.
-        For Each ObjTye As System.Type In lh.Keys
-            If Not TypeExistsInList(ObjTye, l) Then
-                l.Add(ObjTye)
+        For Each ObjType As System.Type In foundTypes.Keys
+            If Not TypeExistsInList(ObjType, uniqueTypes) Then
+                uniqueTypes.Add(ObjType)
             End If
         Next
 
-        Return l
+        Return uniqueTypes
 
     End Function
 

@@ -6,7 +6,7 @@ Public Module modQuotedPrintable
 
     Private Const NUM_CHARS_TO_INSPECT As Long = 4
 
-    Private Sub AppendEncodedChar(SourceString As StringBuilder, bSourceByte As Byte)
+    Private Sub AppendEncodedChar(TargetBuilder As StringBuilder, bSourceByte As Byte)
 
         ' Control bytes, space and anything above "~" become "=" with two uppercase hex digits, so
         ' 9 gives "=09" and 200 gives "=C8". Other bytes are written as the character itself.
@@ -18,9 +18,9 @@ Public Module modQuotedPrintable
             If Len(sHex) = 1 Then
                 sHex = "0" & sHex
             End If
-            SourceString.Append("=" & sHex)
+            TargetBuilder.Append("=" & sHex)
         Else
-            SourceString.Append(Chr(bSourceByte))
+            TargetBuilder.Append(Chr(bSourceByte))
         End If
     End Sub
     ''' <summary>

@@ -27,9 +27,9 @@ Public Module modStrings
 
 
     Function GetListItemEx(ItemList As String, Delimiter As String, ItemNumber As Long) As String
-        Dim Char1 As String: Char1 = ""
-        Dim Item1 As String: Item1 = ""
-        Dim bList As Boolean
+        Dim CurrentChar As String: CurrentChar = ""
+        Dim ItemText As String: ItemText = ""
+        Dim bOutsideQuotes As Boolean
         Dim i As Long
         Dim iItemIndex As Long
 
@@ -38,30 +38,30 @@ Public Module modStrings
         ' scanning the list
         '
         iItemIndex = 1
-        Item1 = ""
-        bList = False
+        ItemText = ""
+        bOutsideQuotes = False
         For i = 2 To Len(ItemList)
-            Char1 = Mid(ItemList, i, 1)
-            Select Case Char1
+            CurrentChar = Mid(ItemList, i, 1)
+            Select Case CurrentChar
 
                 Case Delimiter
-                    If bList = False Then
+                    If bOutsideQuotes = False Then
                         If iItemIndex = ItemNumber Then
-                            Item1 = Item1 & Char1
+                            ItemText = ItemText & CurrentChar
                         End If
                     Else
                         iItemIndex = iItemIndex + 1
                     End If
 
-                ' Quote characters toggle bList and are never copied into the item.
+                ' Quote characters toggle bOutsideQuotes and are never copied into the item.
                 Case """"
-                    bList = Not (bList)
+                    bOutsideQuotes = Not (bOutsideQuotes)
 
                 Case Else
-                    If bList = False Then
+                    If bOutsideQuotes = False Then
                         If iItemIndex = ItemNumber Then
-                            If bList = False Then
-                                Item1 = Item1 & Char1
+                            If bOutsideQuotes = False Then
+                                ItemText = ItemText & CurrentChar
                             End If
                         End If
                     End If
@@ -72,7 +72,7 @@ Public Module modStrings
         '
         ' returning one item from list
         '
-        GetListItemEx = Item1
+        GetListItemEx = ItemText
 
         If Err.Number <> 0 Then
             GetListItemEx = ""
@@ -149,9 +149,9 @@ ErrHandler:
         Pos1 = InStr(1, SourceString, StartString, CompareMethod.Text)
         Pos2 = InStr(Pos1 + Len(StartString), SourceString, EndString, CompareMethod.Text)
         If (Pos1 > 0) And (Pos2 > 0) Then
-            Dim Tempor1 As String = Mid$(SourceString, Pos1 + Len(StartString), Pos2 - (Pos1 + Len(StartString)))
+            Dim FoundText As String = Mid$(SourceString, Pos1 + Len(StartString), Pos2 - (Pos1 + Len(StartString)))
             ' Tabs are removed anywhere in the value before outer spaces are trimmed.
-            GetSubStringEx = Trim(Replace(Tempor1, Chr(9), ""))
+            GetSubStringEx = Trim(Replace(FoundText, Chr(9), ""))
             Exit Function
         End If
         GetSubStringEx = ""
@@ -466,7 +466,7 @@ ErrHandler:
         Dim LessThanPos As Integer
         Dim GreaterThanPos As Integer
         Dim sReturn As String = ""
-        Dim mimeField As String = ""
+        Dim sHeaderCharset As String = ""
         Dim bMimeEncoded As Boolean = False
         '
         LessThanPos = InStr(1, Address, "<", 0)
@@ -498,12 +498,12 @@ ErrHandler:
                     sReturn = sReturn.Substring(0, mobileStart - 1).TrimEnd
                 End If
             Else
-                LessThanPos = InStr(1, sReturn, ">", 0)
-                If (LessThanPos > 0 And LessThanPos < Len(sReturn)) Then
+                GreaterThanPos = InStr(1, sReturn, ">", 0)
+                If (GreaterThanPos > 0 And GreaterThanPos < Len(sReturn)) Then
                     '
                     ' remove html link-type alias test <alias code with spaces @ address.com>
                     '
-                    sReturn = Trim(Mid(sReturn, LessThanPos + 1))
+                    sReturn = Trim(Mid(sReturn, GreaterThanPos + 1))
                     Select Case Left(sReturn, 1)
                         Case "("
                             sReturn = sReturn.Replace("(", "")
@@ -529,7 +529,7 @@ ErrHandler:
         '
         ' resolve any mimeencoding
         '
-        sReturn = TransferEncoding.DecodeMIMEHeader(sReturn, mimeField, False, False)
+        sReturn = TransferEncoding.DecodeMIMEHeader(sReturn, sHeaderCharset, False, False)
         '
         ' if no alias, then return the address
         '
@@ -918,10 +918,10 @@ ErrorHandler:
     Public Function LocalizeStringToByteArray(ByVal sCharset As String, _
                                                 ByVal ByteArray() As Byte) As Byte()
 
-        Dim ux As String
-        Dim lenativebytes() As Byte
-        Dim textencode As System.Text.Encoding
-        Dim fileencoded As System.Text.Encoding
+        Dim sDecoded As String
+        Dim convertedBytes() As Byte
+        Dim targetEncoding As System.Text.Encoding
+        Dim sourceEncoding As System.Text.Encoding
         '
         On Error Resume Next
         '
@@ -929,28 +929,28 @@ ErrorHandler:
             '
             ' ISO-8859-1 has no proper translation
             '
-            fileencoded = System.Text.Encoding.GetEncoding("Windows-1252")
+            sourceEncoding = System.Text.Encoding.GetEncoding("Windows-1252")
         Else
-            fileencoded = System.Text.Encoding.GetEncoding(sCharset)
+            sourceEncoding = System.Text.Encoding.GetEncoding(sCharset)
             ' GetEncoding throws on an unknown name rather than returning Nothing. Under Resume
-            ' Next, execution continues here with fileencoded still Nothing, so UTF-8 is used.
-            If fileencoded Is Nothing Then
-                fileencoded = System.Text.Encoding.UTF8
+            ' Next, execution continues here with sourceEncoding still Nothing, so UTF-8 is used.
+            If sourceEncoding Is Nothing Then
+                sourceEncoding = System.Text.Encoding.UTF8
             End If
         End If
         '
         ' get the base utf8 encoding
         '
-        textencode = Text.UTF8Encoding.UTF8
+        targetEncoding = Text.UTF8Encoding.UTF8
         '
         ' get the string using the original character encoding
         '
-        ux = fileencoded.GetString(ByteArray)
-        ' ux stays Nothing only when GetString raised an error. In that case the input bytes are
+        sDecoded = sourceEncoding.GetString(ByteArray)
+        ' sDecoded stays Nothing only when GetString raised an error. In that case the input bytes are
         ' returned unconverted.
-        If ux IsNot Nothing Then
-            lenativebytes = System.Text.Encoding.Convert(fileencoded, textencode, ByteArray)
-            Return (lenativebytes)
+        If sDecoded IsNot Nothing Then
+            convertedBytes = System.Text.Encoding.Convert(sourceEncoding, targetEncoding, ByteArray)
+            Return (convertedBytes)
         Else
             Return (ByteArray)
         End If

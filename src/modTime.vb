@@ -11,16 +11,16 @@ Public Module modTime
     ''' <param name="TZOffset">The offset (a string in minutes, positive west of UK, negative east of UK).</param>
     Public Function ApplyTimeZoneToDate(ByVal InDate As Date, ByVal TZOffset As String) As Date
 
-        Dim constTZOffset As Double
+        Dim TZOffsetMinutes As Double
 
         ' Empty, Nothing or non-numeric offsets return InDate unchanged.
         If Len(TZOffset) = 0 Or Not IsNumeric(TZOffset) Then
             ApplyTimeZoneToDate = InDate
         Else
-            constTZOffset = CDbl(TZOffset)
+            TZOffsetMinutes = CDbl(TZOffset)
             ' The offset counts minutes west of UTC, so it is subtracted. "-330" turns 06:00 UTC
             ' into 11:30, and "300" turns it into 01:00.
-            ApplyTimeZoneToDate = DateAdd(DateInterval.Minute, -1 * constTZOffset, InDate)
+            ApplyTimeZoneToDate = DateAdd(DateInterval.Minute, -1 * TZOffsetMinutes, InDate)
         End If
 
     End Function
@@ -104,11 +104,11 @@ Public Module modTime
 
         Dim dTempTime As Date
         Dim sTempTime As String
-        Dim sModifiedTime As Date     ' time with faked timezone applied
+        Dim dUniversalTime As Date
         ' Converts to UTC first. A Local or Unspecified Date is treated as local time, and a Utc
         ' one is left as it is.
-        sModifiedTime = CurrentDateTime.ToUniversalTime
-        dTempTime = ApplyTimeZoneToDate(sModifiedTime, CStr(lMinutes))
+        dUniversalTime = CurrentDateTime.ToUniversalTime
+        dTempTime = ApplyTimeZoneToDate(dUniversalTime, CStr(lMinutes))
 
         ' Negative minutes lie east of UTC and are written with "+", so -330 yields " +0530" and
         ' 210 yields " -0330". The offset carries no colon.
