@@ -345,11 +345,11 @@ Public Module TransferEncoding
                 iLoopCount += 1
                 If iLoopCount > MAXLOOPS Then
                     If aWork.GetLength(0) > 0 Then
-                        sReturn = sReturn & System.Text.Encoding.GetEncoding(GetValidCharsetOrCodePage(sCharset)).GetString(aWork) & Mid(sProcessedHdr, 1)
+                        sReturn = sReturn & System.Text.Encoding.GetEncoding(GetValidCharsetOrCodePage(sCharset)).GetString(aWork) & sProcessedHdr
                         aWork = New Byte() {}
                         Exit Try
                     Else
-                        sReturn = sReturn & Mid(sProcessedHdr, 1)
+                        sReturn = sReturn & sProcessedHdr
                         Exit Try
                     End If
                 End If
@@ -412,42 +412,41 @@ Public Module TransferEncoding
                         bHasEncodedPortions = True
                     ElseIf UCase(sEncoding) = "B" Then
                         ' Base64
-                        Dim sUnencapsulatedString2 As String = Left$(sProcessedHdr, iPositionEncapsBegin - 1)
-                        Dim aDecodedBytes2() As Byte = New Byte() {}
+                        sUnencapsulatedString = Left$(sProcessedHdr, iPositionEncapsBegin - 1)
                         If Not String.IsNullOrEmpty(sEncapsulatedString) Then
                             ' FromBase64String throws on bad or unpadded text. The outer Catch
                             ' then returns the whole original header, untrimmed, and drops any
                             ' partial result.
-                            aDecodedBytes2 = System.Convert.FromBase64String(sEncapsulatedString)
+                            aDecodedBytes = System.Convert.FromBase64String(sEncapsulatedString)
                         Else
-                            aDecodedBytes2 = System.Convert.FromBase64String("")
+                            aDecodedBytes = System.Convert.FromBase64String("")
                         End If
 
-                        If sUnencapsulatedString2.Length > 0 Then
+                        If sUnencapsulatedString.Length > 0 Then
                             If aWork.GetLength(0) > 0 Then
-                                sReturn = sReturn & System.Text.Encoding.GetEncoding(GetValidCharsetOrCodePage(sCharset)).GetString(aWork) & sUnencapsulatedString2
+                                sReturn = sReturn & System.Text.Encoding.GetEncoding(GetValidCharsetOrCodePage(sCharset)).GetString(aWork) & sUnencapsulatedString
                                 aWork = New Byte() {}
                             Else
                                 ' Add end of string
-                                sReturn = sReturn & sUnencapsulatedString2
+                                sReturn = sReturn & sUnencapsulatedString
                             End If
                         End If
-                        If (aDecodedBytes2.GetLength(0) > 0) Then
+                        If (aDecodedBytes.GetLength(0) > 0) Then
                             ' Concat the two byte arrays, and set the flag
-                            ReDim Preserve aWork(0 To (aWork.GetLength(0) + aDecodedBytes2.GetLength(0) - 1))
-                            aDecodedBytes2.CopyTo(aWork, aWork.GetLength(0) - aDecodedBytes2.GetLength(0))
+                            ReDim Preserve aWork(0 To (aWork.GetLength(0) + aDecodedBytes.GetLength(0) - 1))
+                            aDecodedBytes.CopyTo(aWork, aWork.GetLength(0) - aDecodedBytes.GetLength(0))
                         End If
                         bHasEncodedPortions = True
                     Else
                         ' ?? encoding
-                        Dim sUnencapsulatedString3 As String = Left$(sProcessedHdr, iPositionEncapsBegin - 1)
+                        sUnencapsulatedString = Left$(sProcessedHdr, iPositionEncapsBegin - 1)
 
                         If aWork.GetLength(0) > 0 Then
-                            sReturn = sReturn & System.Text.Encoding.GetEncoding(sCharset).GetString(aWork) & sUnencapsulatedString3 & sEncapsulatedString
+                            sReturn = sReturn & System.Text.Encoding.GetEncoding(sCharset).GetString(aWork) & sUnencapsulatedString & sEncapsulatedString
                             aWork = New Byte() {}
                         Else
                             ' Add end of string
-                            sReturn = sReturn & sUnencapsulatedString3 & sEncapsulatedString
+                            sReturn = sReturn & sUnencapsulatedString & sEncapsulatedString
                         End If
                     End If
                     ' Prepare for next round

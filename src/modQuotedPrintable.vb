@@ -133,7 +133,7 @@ Public Module modQuotedPrintable
                                 oStr.Append(iNum)
                                 oStr.Append(";")
                             Case Else
-                                oStr.Append(ChrW(CInt("&H" & sCharCode)))
+                                oStr.Append(ChrW(iNum))
                         End Select
                     End If
                     lPos = lPos + 2

@@ -103,14 +103,14 @@ Public Module modStrings
 
         ' ExpectedLen 5 and ActualLen 2 give "000", and equal lengths give "". A negative count
         ' makes the String constructor throw.
-        LeadingZeros = New String("0"c, CShort(ExpectedLen - ActualLen))
+        LeadingZeros = New String("0"c, ExpectedLen - ActualLen)
 
     End Function
 
     Public Function GetSubString(ByRef SourceString As String, ByRef StartString As String, ByRef EndString As String) As String
 
         Dim Pos1 As Integer
-        Dim Pos2 As String
+        Dim Pos2 As Integer
 
         On Error GoTo ErrHandler
 
@@ -394,9 +394,7 @@ ErrHandler:
             '
             ' semicolon enclosure failed, look for crlf
             '
-            p1 = vbCrLf & sHeader & vbCrLf
-            baseHeader = vbCrLf & sItem
-            sRet = GetSubString(p1, baseHeader, vbCrLf)
+            sRet = GetSubString(baseHeader, p1, vbCrLf)
         End If
 
         GetBaseHeaderItem = Trim(sRet)
@@ -747,9 +745,7 @@ ErrorHandler:
             If iPos = 0 Then
                 Exit Do
             End If
-            If iPos >= iPos Then
-                iCount = iCount + 1
-            End If
+            iCount = iCount + 1
             iPos = iPos + 1
         Loop While iPos <= Len(sInStr)
 
@@ -1148,7 +1144,6 @@ ErrorHandler:
             If Left(Data, 1) = vbLf Then
                 Data = Right(Data, Len(Data) - 1)
             End If
-            NextLine = ""
             NextLine = Left(Data, Math.Max(InStr(Data, vbCr) - 1, 0))
             Data = Right(Data, Len(Data) - InStr(Data, vbCr))
             If Left(Data, 1) = vbLf Then
@@ -1163,13 +1158,9 @@ ErrorHandler:
         '
         ' Does not garantee null terminator
         '
-        Dim NewLen As Integer
-        '
         If Len(StringIn) = 0 Then
             Exit Sub
         End If
-        NewLen = Len(StringIn)
-        ReDim ByteArray(0 To NewLen - 1)
         ByteArray = ConvertStringToByteArrayEx(StringIn)
         '
     End Sub
@@ -1179,14 +1170,9 @@ ErrorHandler:
         '
         ' Does not garantee null terminator
         '
-        Dim NewLen As Integer
-        '
         If LBound(ByteArray) > 0 Then
             Exit Sub
         End If
-        '
-        NewLen = UBound(ByteArray) + 1
-        StringOut = New String(Chr(0), NewLen)
         ' The bytes are decoded as UTF-16 little-endian, two bytes per character.
         StringOut = System.Text.Encoding.Unicode.GetString(ByteArray)
     End Sub
@@ -1196,13 +1182,9 @@ ErrorHandler:
         '
         ' Does not garantee null terminator
         '
-        Dim NewLen As Integer
-        '
         If LBound(ByteArray) > 0 Then
             Exit Sub
         End If
-        NewLen = UBound(ByteArray) + 1
-        StringOut = New String(Chr(0), NewLen)
         ' Encoding.Default is the system ANSI code page, not ASCII.
         StringOut = System.Text.Encoding.Default.GetString(ByteArray)
     End Sub
